@@ -8,7 +8,7 @@ Imports System.Threading
 ''' The jobs of the window, driven through the default Form1 instance that the decoders write to.
 ''' </summary>
 Public Class FormTests
-    Private Const IRIDIUM As String = "241EE437B5AD7EF0B9F17206D4242804B2713C7D96A690F100001446003B6E"
+    Friend Const IRIDIUM As String = "241EE437B5AD7EF0B9F17206D4242804B2713C7D96A690F100001446003B6E"
     Private Const IRIDIUM_SB As String = "241EE437B5AD7EF0B9F17206D4242804B2713C7D96A690F10000145649C21309604E003BB3"
     Private Const MF20 As String = "140143842440E437B5AD009F3B168515102C100FAA1C9E22EE0320640960C805A460043088000155B6"
     Private Const SIAMESAS As String = "2513496519877FE45BF1695B3A201800609FD4F61F9FFFA520C960C0550A0029"
@@ -41,7 +41,7 @@ Public Class FormTests
         Return Form.txtLog.Text
     End Function
 
-    Private Shared Function Bytes(hex As String) As Byte()
+    Friend Shared Function Bytes(hex As String) As Byte()
         Return Enumerable.Range(0, hex.Length \ 2).Select(Function(i) Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray()
     End Function
 

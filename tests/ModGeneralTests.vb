@@ -2,7 +2,7 @@
 ''' The checksums and bit readers that every decoder rests on.
 ''' </summary>
 Public Class ModGeneralTests
-    Private Shared ReadOnly IRIDIUM As Byte() = {&H24, &H1E, &HE4, &H37, &HB5, &HAD, &H7E, &HF0, &HB9, &HF1, &H72, &H6, &HD4, &H24, &H28, &H4, &HB2, &H71, &H3C, &H7D, &H96, &HA6, &H90, &HF1, &H0, &H0, &H14, &H46, &H0, &H3B, &H6E}
+    Private Shared ReadOnly IRIDIUM As Byte() = FormTests.Bytes(FormTests.IRIDIUM)
     Private Shared ReadOnly B360 As Byte() = {&H23, &H33, &H36, &H30, &HD, &H0, &H0, &H0, &H0, &HE6, &H0, &H85, &HB8}
 
     Public Sub New()
