@@ -546,12 +546,12 @@ Public Class Form1
                 Dim VerificacionOK As Boolean = False
 
                 ' Reads at most 20 frames. The loop always runs 20 times, and calls that return
-                ' nothing or a short frame just add nothing.
+                ' nothing, a short frame or a frame that fails the check just add nothing.
                 While Contador < 20
 
                     trataInicio = FiltrarInicioTrama_VerificarTrama(TramaIn, VerificacionOK)
 
-                    If Not IsNothing(trataInicio) Then
+                    If VerificacionOK And Not IsNothing(trataInicio) Then
 
                         If trataInicio.Length >= 13 Then
 

@@ -30,7 +30,7 @@ Module ModGeneral
 
             ' Units per degree are 60 times 10^NumDecimales. For example, NumDecimales=4 gives
             ' 600000, so 3000000 is 5°0.0000'.
-            Decimales = 60 * CInt("1" + "0".PadLeft(NumDecimales, "0"))
+            Decimales = 60 * CInt("1" + "".PadLeft(NumDecimales, "0"))
 
             Dim EsSigno As Boolean = IIf(tramaBits.Substring(posicionIni, 1) = 1, True, False)
 
