@@ -47,16 +47,16 @@ Module ModProcesadoIRIDIUM
                 .AppendText(Cadena_Salida)
 
 
-                Dim A As String
+                Dim TramaBits As String
 
-                ' A holds one character per bit. Every cursor and width below counts characters in
-                ' this string, not bytes.
-                A = TramaToBits(TramaIn)
+                ' TramaBits holds one character per bit. Every cursor and width below counts characters
+                ' in this string, not bytes.
+                TramaBits = TramaToBits(TramaIn)
 
-                .AppendText("Tam trama: " & A.Length & vbCrLf)
+                .AppendText("Tam trama: " & TramaBits.Length & vbCrLf)
 
 
-                .AppendText("Trama completa: " & vbCrLf & vbCrLf & A & vbCrLf & vbCrLf)
+                .AppendText("Trama completa: " & vbCrLf & vbCrLf & TramaBits & vbCrLf & vbCrLf)
 
                 For I = 0 To TramaIn.Length - 1
                     ' Hex drops leading zeros, so the padding keeps every byte two characters
@@ -74,15 +74,15 @@ Module ModProcesadoIRIDIUM
 
                     ' 281 lies between the short layout's 240 bits and the full layout's 288 bits.
                     ' Any frame shorter than that is listed with the short table.
-                    If A.Length < 281 Then
+                    If TramaBits.Length < 281 Then
                         For I = 0 To TEXTO_SBD_IRIDIUM_SinSB.Length - 1
-                            .AppendText(TEXTO_SBD_IRIDIUM_SinSB(I) & ":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM_SinSB(I)) & vbCrLf)
+                            .AppendText(TEXTO_SBD_IRIDIUM_SinSB(I) & ":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM_SinSB(I)) & vbCrLf)
                             CursorBits += POS_SBD_IRIDIUM_SinSB(I)
                         Next
                     Else
 
                         For I = 0 To TEXTO_SBD_IRIDIUM.Length - 1
-                            .AppendText(TEXTO_SBD_IRIDIUM(I) & ":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(I)) & vbCrLf)
+                            .AppendText(TEXTO_SBD_IRIDIUM(I) & ":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(I)) & vbCrLf)
                             CursorBits += POS_SBD_IRIDIUM(I)
                         Next
 
@@ -104,14 +104,14 @@ Module ModProcesadoIRIDIUM
                 ' Every field follows the same order: show the raw bits, decode them at the same
                 ' cursor, then advance by the width and step the index. Advancing before reading
                 ' would shift every later field.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Numero Estacion
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
@@ -121,7 +121,7 @@ Module ModProcesadoIRIDIUM
                 ' The 31-bit value can reach 2147483647, which is ten digits. Padding to 10
                 ' therefore never truncates, and it keeps a leading zero that the integer form
                 ' would drop.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)).ToString.PadLeft(10, "0"))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)).ToString.PadLeft(10, "0"))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
@@ -129,35 +129,35 @@ Module ModProcesadoIRIDIUM
                 'Longitud ddmmmmmm
                 Dim Temp As String = ""
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToPoscion(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit), False, Temp, 4))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToPoscion(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit), False, Temp, 4))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Latitud ddmmmmmm
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToPoscion(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit), True, Temp, 4))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToPoscion(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit), True, Temp, 4))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Satelites
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'QGPS >dillution of position (Pobre o bueno)
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Metros
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
@@ -166,7 +166,7 @@ Module ModProcesadoIRIDIUM
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                 ' Dividing by 100 gives a fractional value, e.g. a raw 1250 shows as 12.5. The
                 ' 12-bit field tops out at 40.95.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
@@ -174,7 +174,7 @@ Module ModProcesadoIRIDIUM
                 'Corriente LEDs baliza
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                 ' An 8-bit field divided by 100, so the largest value shown is 2.55.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
@@ -182,35 +182,35 @@ Module ModProcesadoIRIDIUM
                 'Temperatura
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                 ' Temperature alone goes through BitToInt_Signo instead of BitToInt.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt_Signo(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt_Signo(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Corriente solar Instantanea
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Corriente solar Acumulada/dia
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'RITMO DE DESTELLOS >  1...255 destello por minuto
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Cobertura RSSI
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
@@ -219,8 +219,8 @@ Module ModProcesadoIRIDIUM
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                 ' The field is reversed so that index 0 is the last bit of the field. Only 15 of
                 ' its 20 bits are checked; the first five bits of the field are never reported.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
-                Dim Alarmas_B360 As String = StrReverse(A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
+                Dim Alarmas_B360 As String = StrReverse(TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 ' Each one-character string is compared numerically with 1, so a "1" matches and a
                 ' "0" does not.
                 If Alarmas_B360.Substring(0, 1) = 1 Then Cadena_Salida &= (vbTab & "Alarma panel solar" & vbCrLf)
@@ -248,14 +248,14 @@ Module ModProcesadoIRIDIUM
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                 ' Unlike the alarm fields, these offsets count from the first bit of the field
                 ' without reversal. Offsets 0 to 2 are not read.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
-                If A.Substring(CursorBits + 3, 1) = 1 Then Cadena_Salida &= (vbTab & "Modo emergencia: Enable" & vbCrLf) Else Cadena_Salida &= (vbTab & "Modo emergencia: Disable" & vbCrLf)
-                If A.Substring(CursorBits + 4, 1) = 1 Then Cadena_Salida &= (vbTab & "Modo funcionamiento: Telemando" & vbCrLf) Else Cadena_Salida &= (vbTab & "Modo funcionamiento: Monitorización" & vbCrLf)
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
+                If TramaBits.Substring(CursorBits + 3, 1) = 1 Then Cadena_Salida &= (vbTab & "Modo emergencia: Enable" & vbCrLf) Else Cadena_Salida &= (vbTab & "Modo emergencia: Disable" & vbCrLf)
+                If TramaBits.Substring(CursorBits + 4, 1) = 1 Then Cadena_Salida &= (vbTab & "Modo funcionamiento: Telemando" & vbCrLf) Else Cadena_Salida &= (vbTab & "Modo funcionamiento: Monitorización" & vbCrLf)
                 ' In a single-line If, both statements after Then belong to the Then branch.
                 ' Con_Smartbank is set only when the bit is 1.
-                If A.Substring(CursorBits + 5, 1) = 1 Then Cadena_Salida &= (vbTab & "Smart Bank DISPONIBLE: SI" & vbCrLf) : Con_Smartbank = True Else Cadena_Salida &= (vbTab & "Smart Bank DISPONIBLE: NO" & vbCrLf)
+                If TramaBits.Substring(CursorBits + 5, 1) = 1 Then Cadena_Salida &= (vbTab & "Smart Bank DISPONIBLE: SI" & vbCrLf) : Con_Smartbank = True Else Cadena_Salida &= (vbTab & "Smart Bank DISPONIBLE: NO" & vbCrLf)
                 ' Two bits can only give 0 to 3, so the four cases cover every value.
-                Dim Estado_Panel_Solar As Integer = BitToInt(A, CursorBits + 6, 2)
+                Dim Estado_Panel_Solar As Integer = BitToInt(TramaBits, CursorBits + 6, 2)
                 Select Case Estado_Panel_Solar
                     Case 0  '00 Estado panel solar disable
                         Cadena_Salida &= (vbTab & "Estado panel solar: Disable" & vbCrLf)
@@ -266,8 +266,8 @@ Module ModProcesadoIRIDIUM
                     Case 3  '11 Estado panel solar sin carga
                         Cadena_Salida &= (vbTab & "Estado panel solar: Sin carga" & vbCrLf)
                 End Select
-                If A.Substring(CursorBits + 8, 1) = 1 Then Cadena_Salida &= (vbTab & "Estado noche o día forzado por telemando: SI" & vbCrLf) Else Cadena_Salida &= (vbTab & "Estado noche o día forzado por telemando: NO" & vbCrLf)
-                If A.Substring(CursorBits + 9, 1) = 1 Then Cadena_Salida &= (vbTab & "Estado Noche" & vbCrLf) Else Cadena_Salida &= (vbTab & "Estado Día" & vbCrLf)
+                If TramaBits.Substring(CursorBits + 8, 1) = 1 Then Cadena_Salida &= (vbTab & "Estado noche o día forzado por telemando: SI" & vbCrLf) Else Cadena_Salida &= (vbTab & "Estado noche o día forzado por telemando: NO" & vbCrLf)
+                If TramaBits.Substring(CursorBits + 9, 1) = 1 Then Cadena_Salida &= (vbTab & "Estado Noche" & vbCrLf) Else Cadena_Salida &= (vbTab & "Estado Día" & vbCrLf)
                 ' The cursor moves only after all offset reads, because they are taken relative to
                 ' the start of this field.
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
@@ -280,30 +280,30 @@ Module ModProcesadoIRIDIUM
                 If Con_Smartbank Then
                     'V bateria smartbank
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                     CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                     .AppendText(Cadena_Salida & vbCrLf)
                     Contador_Bit += 1
 
                     'Corriente solar Instantanea Smartbank
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                     CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                     .AppendText(Cadena_Salida & vbCrLf)
                     Contador_Bit += 1
 
                     'Corriente solar Acumulada/dia Smartbank
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) / 100)
                     CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                     .AppendText(Cadena_Salida & vbCrLf)
                     Contador_Bit += 1
 
                     'Estado Smartbank
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
                     ' A 2-bit field, so all four values are handled.
-                    Dim Estado_Panel_Solar_Smartbank As Integer = BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit))
+                    Dim Estado_Panel_Solar_Smartbank As Integer = BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit))
                     Select Case Estado_Panel_Solar_Smartbank
                         Case 0  '00 Estado panel solar disable
                             Cadena_Salida &= (vbTab & "Estado panel solar smarbank: Disable" & vbCrLf)
@@ -321,10 +321,10 @@ Module ModProcesadoIRIDIUM
 
                     'Alarmas Smartbank
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
                     ' Reversed like the B360 alarms, so index 0 is the field's last bit. All 8
                     ' bits are checked.
-                    Dim Alarmas_Smartbank As String = StrReverse(A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                    Dim Alarmas_Smartbank As String = StrReverse(TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                     If Alarmas_Smartbank.Substring(0, 1) = 1 Then Cadena_Salida &= (vbTab & "Alarma batería baja smartbank: SI" & vbCrLf)
                     If Alarmas_Smartbank.Substring(1, 1) = 1 Then Cadena_Salida &= (vbTab & "Alarma panel solar smartbank: SI" & vbCrLf)
                     If Alarmas_Smartbank.Substring(2, 1) = 1 Then Cadena_Salida &= (vbTab & "Alarma comunicación periférico2 smartbank: SI" & vbCrLf)
@@ -341,14 +341,14 @@ Module ModProcesadoIRIDIUM
                     Dim Q_Txt As String = "NIVEL DE R.O.E: "
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                     ' The same prefix text is reused for the following entry.
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & Q_Txt & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & Q_Txt & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                     CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                     .AppendText(Cadena_Salida & vbCrLf)
                     Contador_Bit += 1
 
                     'Información Q comunicaciones Smartbank
                     Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                    Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & Q_Txt & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                    Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & Q_Txt & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                     CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                     .AppendText(Cadena_Salida & vbCrLf)
                     Contador_Bit += 1
@@ -360,25 +360,25 @@ Module ModProcesadoIRIDIUM
                 'REservado
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
                 ' Index 24 in both cases, directly before ID telemando.
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit)))
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'ID telemando
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Dim IDD360 As Integer = BitToInt(A, CursorBits, POS_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & IDD360)
+                Dim IDD360 As Integer = BitToInt(TramaBits, CursorBits, POS_SBD_IRIDIUM(Contador_Bit))
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & IDD360)
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
                 Contador_Bit += 1
 
                 'Tipo de SBD
                 Cadena_Salida = (TEXTO_SBD_IRIDIUM(Contador_Bit))
-                Cadena_Salida &= (":  " & A.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
+                Cadena_Salida &= (":  " & TramaBits.Substring(CursorBits, POS_SBD_IRIDIUM(Contador_Bit)) & "  =>  " & vbCrLf)
                 ' Only the first two of the three bits give the type, so all four values are
                 ' handled.
-                Dim Tipo_SBD As Integer = BitToInt(A, CursorBits + 0, 2)
+                Dim Tipo_SBD As Integer = BitToInt(TramaBits, CursorBits + 0, 2)
                 Select Case Tipo_SBD
                     Case 0  '00 Estado 
                         Cadena_Salida &= (vbTab & "Estado: Status" & vbCrLf)
@@ -390,7 +390,7 @@ Module ModProcesadoIRIDIUM
                         Cadena_Salida &= (vbTab & "Estado: Desconocido" & vbCrLf)
                 End Select
                 ' The third bit of the field carries the parameter-write result.
-                If A.Substring(CursorBits + 2, 1) = 1 Then Cadena_Salida &= (vbTab & "Escritura de parámetros OK" & vbCrLf) Else Cadena_Salida &= (vbTab & "Escritura de parámetros Error" & vbCrLf)
+                If TramaBits.Substring(CursorBits + 2, 1) = 1 Then Cadena_Salida &= (vbTab & "Escritura de parámetros OK" & vbCrLf) Else Cadena_Salida &= (vbTab & "Escritura de parámetros Error" & vbCrLf)
                 CursorBits += POS_SBD_IRIDIUM(Contador_Bit)
                 .AppendText(Cadena_Salida & vbCrLf)
 
