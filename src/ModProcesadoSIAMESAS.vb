@@ -26,7 +26,7 @@ Module ModProcesadoSIAMESAS
             With Form1.txtLog
                 .Text = ""
                 Dim Mensaje As String = ""
-                Dim Codigo As Integer = 0
+                Dim CursorBits As Integer = 0
                 ' No line is written when the checksum fails, and decoding continues either way.
                 If VerificarCRC8(TramaIn) Then
                     Mensaje &= "Checksum Ok" & vbNewLine
@@ -49,181 +49,181 @@ Module ModProcesadoSIAMESAS
                     Dim DefCampo = POS_SIAMESAS
                     Dim DefTexto = TEXTO_SIAMESAS
                     For i = 0 To DefTexto.Length - 1
-                        ' Codigo is the running bit offset: Cabecera starts at 0, Número Estación
-                        ' at 8, the date at 18.
-                        .AppendText(DefTexto(i) & ":  " & Trama.Substring(Codigo, DefCampo(i)) & vbNewLine)
-                        Codigo += DefCampo(i)
+                        ' CursorBits is the running bit offset: Cabecera starts at 0, Número
+                        ' Estación at 8, the date at 18.
+                        .AppendText(DefTexto(i) & ":  " & Trama.Substring(CursorBits, DefCampo(i)) & vbNewLine)
+                        CursorBits += DefCampo(i)
                     Next
                 Catch ex As Exception
                 End Try
                 .AppendText("*********************************************************" & vbNewLine)
                 .AppendText(vbNewLine & vbNewLine)
                 Dim xpos As Integer = 0
-                ' The listing loop left Codigo at the end of the last labelled field; without this
-                ' reset the second pass would start at bit 241.
-                Codigo = 0
-                ' From here each block must use the next index in table order and advance Codigo
-                ' by that width, or every later field is read from the wrong bits.
+                ' The listing loop left CursorBits at the end of the last labelled field; without
+                ' this reset the second pass would start at bit 241.
+                CursorBits = 0
+                ' From here each block must use the next index in table order and advance
+                ' CursorBits by that width, or every later field is read from the wrong bits.
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
                 ' 31 bits hold at most 2147483647, which is ten digits; padding keeps shorter
                 ' values ten wide, for example 315241230 becomes 0315241230.
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)).ToString.PadLeft(10, "0"c)
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)).ToString.PadLeft(10, "0"c)
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Dim Pos As String = ""
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToPoscion(Trama, Codigo, POS_SIAMESAS(xpos), False, Pos, 4)
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToPoscion(Trama, CursorBits, POS_SIAMESAS(xpos), False, Pos, 4)
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToPoscion(Trama, Codigo, POS_SIAMESAS(xpos), True, Pos, 4)
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToPoscion(Trama, CursorBits, POS_SIAMESAS(xpos), True, Pos, 4)
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt_Signo(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt_Signo(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
                 ' "/" is floating-point division, so a raw 1234 shows as 12.34; "\" would drop the
                 ' decimals.
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)) / 100
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)) / 100
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)) / 100
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)) / 100
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)) / 100
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)) / 100
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & vbNewLine
-                ' Reversed so that dada(0) is the last bit of the field; the alarm checks below
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & vbNewLine
+                ' Reversed so that Alarmas(0) is the last bit of the field; the alarm checks below
                 ' count from that end.
-                Dim dada As String = StrReverse(Trama.Substring(Codigo, POS_SIAMESAS(xpos)))
+                Dim Alarmas As String = StrReverse(Trama.Substring(CursorBits, POS_SIAMESAS(xpos)))
                 ' A one-character string compared with the number 1 relies on implicit conversion
                 ' and needs Option Strict Off.
-                If dada.Substring(0, 1) = 1 Then Mensaje &= vbTab & "Alarma Batería baja" & vbNewLine
-                If dada.Substring(1, 1) = 1 Then Mensaje &= vbTab & "Alarma Analogica 1" & vbNewLine
-                If dada.Substring(2, 1) = 1 Then Mensaje &= vbTab & "Alarma Analogica 2" & vbNewLine
-                If dada.Substring(3, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 1" & vbNewLine
-                If dada.Substring(4, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 2" & vbNewLine
-                If dada.Substring(5, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 3" & vbNewLine
-                If dada.Substring(6, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 4" & vbNewLine
-                If dada.Substring(7, 1) = 1 Then Mensaje &= vbTab & "Alarma comunicación canal 1" & vbNewLine
-                If dada.Substring(8, 1) = 1 Then Mensaje &= vbTab & "Alarma comunicación canal 2" & vbNewLine
-                If dada.Substring(9, 1) = 1 Then Mensaje &= vbTab & "Alarma comunicación canal 3" & vbNewLine
-                ' The alarm bits are read through dada rather than BitToInt, but Codigo must still
-                ' advance by the full 10-bit width.
-                Codigo += POS_SIAMESAS(xpos)
+                If Alarmas.Substring(0, 1) = 1 Then Mensaje &= vbTab & "Alarma Batería baja" & vbNewLine
+                If Alarmas.Substring(1, 1) = 1 Then Mensaje &= vbTab & "Alarma Analogica 1" & vbNewLine
+                If Alarmas.Substring(2, 1) = 1 Then Mensaje &= vbTab & "Alarma Analogica 2" & vbNewLine
+                If Alarmas.Substring(3, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 1" & vbNewLine
+                If Alarmas.Substring(4, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 2" & vbNewLine
+                If Alarmas.Substring(5, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 3" & vbNewLine
+                If Alarmas.Substring(6, 1) = 1 Then Mensaje &= vbTab & "Alarma entrada externa 4" & vbNewLine
+                If Alarmas.Substring(7, 1) = 1 Then Mensaje &= vbTab & "Alarma comunicación canal 1" & vbNewLine
+                If Alarmas.Substring(8, 1) = 1 Then Mensaje &= vbTab & "Alarma comunicación canal 2" & vbNewLine
+                If Alarmas.Substring(9, 1) = 1 Then Mensaje &= vbTab & "Alarma comunicación canal 3" & vbNewLine
+                ' The alarm bits are read through Alarmas rather than BitToInt, but CursorBits must
+                ' still advance by the full 10-bit width.
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos)) / 100
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos)) / 100
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Codigo += POS_SIAMESAS(xpos)
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Dim aux = BitToInt(Trama, Codigo, POS_SIAMESAS(xpos))
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & aux
-                Codigo += POS_SIAMESAS(xpos)
+                Dim aux = BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & aux
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Mensaje &= ":  " & Trama.Substring(Codigo, POS_SIAMESAS(xpos)) & "  =>  " & vbNewLine
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & vbNewLine
                 ' The first two bits of this 3-bit field select one of four states; every value
                 ' from 0 to 3 has a case.
-                Select Case BitToInt(Trama, Codigo + 0, 2)
+                Select Case BitToInt(Trama, CursorBits + 0, 2)
                     Case 0
                         Mensaje &= vbTab & "Estado: Status" & vbNewLine
                     Case 1
@@ -236,12 +236,12 @@ Module ModProcesadoSIAMESAS
 
                 ' The third bit, read in place without reversing, reports the parameter write
                 ' result.
-                If Trama.Substring(Codigo + 2, 1) = 1 Then
+                If Trama.Substring(CursorBits + 2, 1) = 1 Then
                     Mensaje &= vbTab & "Escritura de parámetros OK" & vbNewLine
                 Else
                     Mensaje &= vbTab & "Escritura de parámetros Error" & vbNewLine
                 End If
-                Codigo += POS_SIAMESAS(xpos)
+                CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 '...........................................................
                 .AppendText("CRC:" & Hex$(CalcularCRC8(TramaIn, TramaIn.Length - 2)) & vbNewLine)
