@@ -143,9 +143,6 @@ Module ModProcesadoMF20
             txtSalida.AppendText("*********************************************************" & vbCrLf)
 
             Try
-                Dim POS_DECODER_TMP() As Integer = POS_DECODER
-                Dim TEXTO_DECODER_TMP() As String = TEXTO_DECODER
-                Dim DatoInt(TEXTO_DECODER.Length - 1) As Integer
                 For I_Datos As Integer = 0 To TEXTO_DECODER.Length - 1
                     ' Substring throws once a width reaches past the end of the bit string, which
                     ' ends this raw listing at the Catch below.
@@ -532,9 +529,6 @@ Module ModProcesadoMF20
             txtSalida.AppendText("*********************************************************" & vbCrLf)
 
             Try
-                Dim POS_DECODER_TMP() As Integer = POS_DECODER_CNF
-                Dim TEXTO_DECODER_TMP() As String = TEXTO_DECODER_CNF
-                Dim DatoInt(TEXTO_DECODER_CNF.Length - 1) As Integer
                 For I_Datos As Integer = 0 To TEXTO_DECODER_CNF.Length - 1
                     txtSalida.AppendText(TEXTO_DECODER_CNF(I_Datos) & ":  " & Trama_Completa_bits.Substring(Pos_Cursor, POS_DECODER_CNF(I_Datos)) & vbCrLf)
                     Pos_Cursor += POS_DECODER_CNF(I_Datos)

@@ -46,13 +46,11 @@ Module ModProcesadoSIAMESAS
                 ' A short message stops this listing at the first field that runs past the end;
                 ' the error is swallowed so the decoded section below still runs.
                 Try
-                    Dim DefCampo = POS_SIAMESAS
-                    Dim DefTexto = TEXTO_SIAMESAS
-                    For i = 0 To DefTexto.Length - 1
+                    For i = 0 To TEXTO_SIAMESAS.Length - 1
                         ' CursorBits is the running bit offset: Cabecera starts at 0, Número
                         ' Estación at 8, the date at 18.
-                        .AppendText(DefTexto(i) & ":  " & Trama.Substring(CursorBits, DefCampo(i)) & vbNewLine)
-                        CursorBits += DefCampo(i)
+                        .AppendText(TEXTO_SIAMESAS(i) & ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(i)) & vbNewLine)
+                        CursorBits += POS_SIAMESAS(i)
                     Next
                 Catch ex As Exception
                 End Try
@@ -213,8 +211,7 @@ Module ModProcesadoSIAMESAS
                 xpos += 1
                 '-----------------------------------------------------------
                 Mensaje = TEXTO_SIAMESAS(xpos)
-                Dim aux = BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
-                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & aux
+                Mensaje &= ":  " & Trama.Substring(CursorBits, POS_SIAMESAS(xpos)) & "  =>  " & BitToInt(Trama, CursorBits, POS_SIAMESAS(xpos))
                 CursorBits += POS_SIAMESAS(xpos)
                 .AppendText(Mensaje & vbNewLine)
                 xpos += 1
