@@ -333,27 +333,27 @@ Module ModProcesadoMF20
 
             TextoSalida = TEXTO_DECODER(Indice_Campo)
             TextoSalida &= ":  " & Trama_Completa_bits.Substring(Pos_Cursor, POS_DECODER(Indice_Campo)) & "  =>  " & vbCrLf
-            Dim VariableNK As String
+            Dim Alarmas_MF20 As String
             ' StrReverse puts the last character of the 16-bit alarm field at index 0, so the
             ' checks below count from the end of the field. The first two characters of the field
             ' (reversed indices 14 and 15) are never reported.
-            VariableNK = StrReverse(Trama_Completa_bits.Substring(Pos_Cursor, POS_DECODER(Indice_Campo)))
+            Alarmas_MF20 = StrReverse(Trama_Completa_bits.Substring(Pos_Cursor, POS_DECODER(Indice_Campo)))
             ' Each check compares a one-character string with the number 1, so VB converts the
             ' character to a number first. Only "1" adds the alarm line.
-            If VariableNK.Substring(0, 1) = 1 Then TextoSalida &= vbTab & "Alarma de fotocelula  >24h sin ON/OFF" & vbCrLf
-            If VariableNK.Substring(1, 1) = 1 Then TextoSalida &= vbTab & "Alarma de fuera de posición." & vbCrLf
-            If VariableNK.Substring(2, 1) = 1 Then TextoSalida &= vbTab & "Alarma GPS" & vbCrLf
-            If VariableNK.Substring(3, 1) = 1 Then TextoSalida &= vbTab & "Alarma Sobreconsumo de los LEDS" & vbCrLf
-            If VariableNK.Substring(4, 1) = 1 Then TextoSalida &= vbTab & "Alarma Fallo de leds" & vbCrLf
-            If VariableNK.Substring(5, 1) = 1 Then TextoSalida &= vbTab & "Alarma Batería baja" & vbCrLf
-            If VariableNK.Substring(6, 1) = 1 Then TextoSalida &= vbTab & "Alarma Mantenimiento" & vbCrLf
-            If VariableNK.Substring(7, 1) = 1 Then TextoSalida &= vbTab & "Alarma RTC" & vbCrLf
-            If VariableNK.Substring(8, 1) = 1 Then TextoSalida &= vbTab & "Alarma Micro Vigilante." & vbCrLf
-            If VariableNK.Substring(9, 1) = 1 Then TextoSalida &= vbTab & "Alarma bluetooth" & vbCrLf
-            If VariableNK.Substring(10, 1) = 1 Then TextoSalida &= vbTab & "Alarma modulo control remoto" & vbCrLf
-            If VariableNK.Substring(11, 1) = 1 Then TextoSalida &= vbTab & "Alarma impacto leve" & vbCrLf
-            If VariableNK.Substring(12, 1) = 1 Then TextoSalida &= vbTab & "Alarma impacto grave" & vbCrLf
-            If VariableNK.Substring(13, 1) = 1 Then TextoSalida &= vbTab & "Alarma de ritmo de destello" & vbCrLf
+            If Alarmas_MF20.Substring(0, 1) = 1 Then TextoSalida &= vbTab & "Alarma de fotocelula  >24h sin ON/OFF" & vbCrLf
+            If Alarmas_MF20.Substring(1, 1) = 1 Then TextoSalida &= vbTab & "Alarma de fuera de posición." & vbCrLf
+            If Alarmas_MF20.Substring(2, 1) = 1 Then TextoSalida &= vbTab & "Alarma GPS" & vbCrLf
+            If Alarmas_MF20.Substring(3, 1) = 1 Then TextoSalida &= vbTab & "Alarma Sobreconsumo de los LEDS" & vbCrLf
+            If Alarmas_MF20.Substring(4, 1) = 1 Then TextoSalida &= vbTab & "Alarma Fallo de leds" & vbCrLf
+            If Alarmas_MF20.Substring(5, 1) = 1 Then TextoSalida &= vbTab & "Alarma Batería baja" & vbCrLf
+            If Alarmas_MF20.Substring(6, 1) = 1 Then TextoSalida &= vbTab & "Alarma Mantenimiento" & vbCrLf
+            If Alarmas_MF20.Substring(7, 1) = 1 Then TextoSalida &= vbTab & "Alarma RTC" & vbCrLf
+            If Alarmas_MF20.Substring(8, 1) = 1 Then TextoSalida &= vbTab & "Alarma Micro Vigilante." & vbCrLf
+            If Alarmas_MF20.Substring(9, 1) = 1 Then TextoSalida &= vbTab & "Alarma bluetooth" & vbCrLf
+            If Alarmas_MF20.Substring(10, 1) = 1 Then TextoSalida &= vbTab & "Alarma modulo control remoto" & vbCrLf
+            If Alarmas_MF20.Substring(11, 1) = 1 Then TextoSalida &= vbTab & "Alarma impacto leve" & vbCrLf
+            If Alarmas_MF20.Substring(12, 1) = 1 Then TextoSalida &= vbTab & "Alarma impacto grave" & vbCrLf
+            If Alarmas_MF20.Substring(13, 1) = 1 Then TextoSalida &= vbTab & "Alarma de ritmo de destello" & vbCrLf
 
             Pos_Cursor += POS_DECODER(Indice_Campo)
             txtSalida.AppendText(TextoSalida & vbCrLf)
