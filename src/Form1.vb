@@ -317,14 +317,14 @@ Public Class Form1
     ''' </summary>
     ''' <param name="tramaRespuesta"></param>
     ''' <returns></returns>
-    Public Function FiltrarInicioTrama_VerificarTrama(ByRef tramaRespuesta() As Byte, ByRef VerficacionOk As Boolean) As Byte()
+    Public Function FiltrarInicioTrama_VerificarTrama(ByRef tramaRespuesta() As Byte, ByRef VerificacionOk As Boolean) As Byte()
 
         Try
-            VerficacionOk = False
+            VerificacionOk = False
 
             Dim pos As Integer = InStr(ASCIIEncoding.ASCII.GetString(tramaRespuesta), mvarCabeceraTrama)
             Dim Tam As Integer = 0
-            Dim trata() As Byte
+            Dim trama() As Byte
 
 
             If pos > 0 Then
@@ -341,36 +341,36 @@ Public Class Form1
                     If Tam <= tramaRespuesta.Length Then
 
                         'Redimensionamos la Trama al tamaño correcto
-                        ReDim trata(0 To Tam - 1)
-                        Array.Copy(tramaRespuesta, 0, trata, 0, Tam)
+                        ReDim trama(0 To Tam - 1)
+                        Array.Copy(tramaRespuesta, 0, trama, 0, Tam)
 
                         ' When the CRC fails, tramaRespuesta is left as it was and only the tail
                         ' is returned.
-                        If Verificar_Trama(trata) Then
+                        If Verificar_Trama(trama) Then
 
                             'la trama está bien... (verificamos el crc) 
                             'ahora sacamos lo que tengamos por detrás de la trama que hemos cogido
-                            VerficacionOk = True
+                            VerificacionOk = True
 
                             'recogemos el resto de la trama...
 
-                            Dim trataFInal(0 To (tramaRespuesta.Length - Tam)) As Byte
-                            Array.Copy(tramaRespuesta, Tam, trataFInal, 0, (tramaRespuesta.Length - Tam))
+                            Dim tramaFinal(0 To (tramaRespuesta.Length - Tam)) As Byte
+                            Array.Copy(tramaRespuesta, Tam, tramaFinal, 0, (tramaRespuesta.Length - Tam))
 
 
                             'entiendo que le pasamos una trama con este trozo anterior...
                             ReDim tramaRespuesta(0 To tramaRespuesta.Length - Tam)
-                            Array.Copy(trataFInal, 0, tramaRespuesta, 0, trataFInal.Length)
+                            Array.Copy(tramaFinal, 0, tramaRespuesta, 0, tramaFinal.Length)
 
-                            Return trata
+                            Return trama
 
                         Else
                             'la trama la dejamos sin el trozo de trama OK...
-                            ReDim trata(0 To (tramaRespuesta.Length - Tam))
+                            ReDim trama(0 To (tramaRespuesta.Length - Tam))
 
-                            Array.Copy(tramaRespuesta, Tam, trata, 0, (tramaRespuesta.Length - Tam))
+                            Array.Copy(tramaRespuesta, Tam, trama, 0, (tramaRespuesta.Length - Tam))
 
-                            Return trata
+                            Return trama
 
                         End If
 
@@ -542,24 +542,24 @@ Public Class Form1
 
                 Dim Contador As Integer = 0
 
-                Dim trataInicio() As Byte = New Byte(-1) {}
+                Dim tramaInicio() As Byte = New Byte(-1) {}
                 Dim VerificacionOK As Boolean = False
 
                 ' Reads at most 20 frames. The loop always runs 20 times, and calls that return
                 ' nothing, a short frame or a frame that fails the check just add nothing.
                 While Contador < 20
 
-                    trataInicio = FiltrarInicioTrama_VerificarTrama(TramaIn, VerificacionOK)
+                    tramaInicio = FiltrarInicioTrama_VerificarTrama(TramaIn, VerificacionOK)
 
-                    If VerificacionOK And Not IsNothing(trataInicio) Then
+                    If VerificacionOK And Not IsNothing(tramaInicio) Then
 
-                        If trataInicio.Length >= 13 Then
+                        If tramaInicio.Length >= 13 Then
 
                             'cogemos todas las lecturas que nos llegan y con eso vemos cuales ha leido...
-                            Dim Escritura As Integer = trataInicio(5)
+                            Dim Escritura As Integer = tramaInicio(5)
                             ' 24-bit big-endian address. Example: 00 4B 8D gives 75*256 + 141 =
                             ' 19341, the Iridium block.
-                            Dim DireccionMemoria As Integer = (trataInicio(7) * 65536) + (trataInicio(8) * 256) + trataInicio(9)
+                            Dim DireccionMemoria As Integer = (tramaInicio(7) * 65536) + (tramaInicio(8) * 256) + tramaInicio(9)
 
 
                             If Escritura = 0 Then
