@@ -80,11 +80,10 @@ Public Class Form1
             'limpiamos el boton para preparar la siguiente vez
             Me.txtLog.Text = ""
 
-            Dim po As Integer = 0
             Dim PrimerByte As String = ""
             Dim CadenaTodaTramaBits As String = TramaToBits(TramaIn)
 
-            PrimerByte = BitToInt(CadenaTodaTramaBits, po, 8)
+            PrimerByte = BitToInt(CadenaTodaTramaBits, 0, 8)
 
             If PrimerByte = "20" Then
 

@@ -61,7 +61,7 @@ Module ModProcesadoIRIDIUM
                 For I = 0 To TramaIn.Length - 1
                     ' Hex drops leading zeros, so the padding keeps every byte two characters
                     ' wide, e.g. 10 prints as "0A", not "A".
-                    .AppendText(Hex(TramaIn(I)).ToString.PadLeft(2, "0") & " ")
+                    .AppendText(Hex(TramaIn(I)).PadLeft(2, "0") & " ")
                 Next
                 .AppendText(vbCrLf & vbCrLf)
 

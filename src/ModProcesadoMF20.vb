@@ -136,7 +136,7 @@ Module ModProcesadoMF20
             For Index As Integer = 0 To TramaIn.Length - 1
                 ' Hex gives no leading zero, so PadLeft keeps every byte two characters wide. For
                 ' example, 10 prints as "0A".
-                txtSalida.AppendText(Hex(TramaIn(Index)).ToString().PadLeft(2, "0"c) & " ")
+                txtSalida.AppendText(Hex(TramaIn(Index)).PadLeft(2, "0"c) & " ")
             Next
             txtSalida.AppendText(vbCrLf & vbCrLf)
 
@@ -522,7 +522,7 @@ Module ModProcesadoMF20
             txtSalida.AppendText("Trama completa: " & vbCrLf & vbCrLf & Trama_Completa_bits & vbCrLf & vbCrLf)
 
             For Index As Integer = 0 To TramaIn.Length - 1
-                txtSalida.AppendText(Hex(TramaIn(Index)).ToString().PadLeft(2, "0"c) & " ")
+                txtSalida.AppendText(Hex(TramaIn(Index)).PadLeft(2, "0"c) & " ")
             Next
             txtSalida.AppendText(vbCrLf & vbCrLf)
 

@@ -39,7 +39,7 @@ Module ModProcesadoSIAMESAS
                 For i = 0 To TramaIn.Length - 1
                     ' Hex$ gives one digit for values below 16, so 10 shows as "0A" instead of
                     ' "A".
-                    .AppendText(Hex$(TramaIn(i)).ToString.PadLeft(2, "0"c) & " ")
+                    .AppendText(Hex$(TramaIn(i)).PadLeft(2, "0"c) & " ")
                 Next
                 .AppendText(vbNewLine & vbNewLine)
                 .AppendText("*********************************************************" & vbNewLine)
