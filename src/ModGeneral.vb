@@ -39,13 +39,13 @@ Module ModGeneral
             ' GradosOut and the hemisphere letter.
             If EsSigno Then
                 Dim TramaComplemento As String = tramaBits.Substring(posicionIni, longitud)
-                Dim TramaComplemento_base10 As String = ""
+                Dim TramaComplemento_a1 As String = ""
 
                 For Each cadena As Char In TramaComplemento 'complemento de 1
-                    TramaComplemento_base10 = TramaComplemento_base10 & IIf(cadena = "0", "1", "0")
+                    TramaComplemento_a1 = TramaComplemento_a1 & IIf(cadena = "0", "1", "0")
                 Next
 
-                Grados = BitToInt(TramaComplemento_base10, 0, TramaComplemento_base10.Length) + 1
+                Grados = BitToInt(TramaComplemento_a1, 0, TramaComplemento_a1.Length) + 1
                 ' Signed decimal degrees with 5 decimals, negative for S or W.
                 GradosOut = FormatNumber(-1 * Grados / Decimales, 5)
 
@@ -87,13 +87,13 @@ Module ModGeneral
 
             If EsSigno Then 'complemento a 2
                 Dim TramaComplemento As String = tramaBits.Substring(posicionIni, longitud)
-                Dim TramaComplemento_base10 As String = ""
+                Dim TramaComplemento_a1 As String = ""
 
                 For Each cadena As Char In TramaComplemento 'complemento de 1
-                    TramaComplemento_base10 = TramaComplemento_base10 & IIf(cadena = "0", "1", "0")
+                    TramaComplemento_a1 = TramaComplemento_a1 & IIf(cadena = "0", "1", "0")
                 Next
 
-                Numero = BitToInt(TramaComplemento_base10, 0, TramaComplemento_base10.Length) + 1
+                Numero = BitToInt(TramaComplemento_a1, 0, TramaComplemento_a1.Length) + 1
                 Numero = -1 * Numero 'signo negativo
             Else 'codigo binario natural 
                 Numero = BitToInt(tramaBits, posicionIni, longitud)
